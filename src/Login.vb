@@ -38,7 +38,7 @@ Public Class Login
 
     Public Async Function GetDeviceCodeAsync() As Task(Of String)
         Try
-            Dim endpoint As String = "https://www.seedr.cc/api/device/code?client_id=YOUR_DEVICE_CLIENT_ID"
+            Dim endpoint As String = SeedrUrl() & "/api/device/code?client_id=YOUR_DEVICE_CLIENT_ID"
             ' Any failure, including the ten-second timeout, returns Nothing instead of throwing.
             Dim response As String = Await (New HttpClient() With {.Timeout = TimeSpan.FromSeconds(10)}).GetStringAsync(endpoint)
             Return response
@@ -57,7 +57,7 @@ Public Class Login
             ' A device code takes precedence, and stored credentials are ignored whenever one is
             ' passed.
             If Not deviceCode Is Nothing Then
-                endpoint = "https://www.seedr.cc/api/device/authorize"
+                endpoint = SeedrUrl() & "/api/device/authorize"
                 data = New Dictionary(Of String, String) From {
                         {"client_id", "YOUR_DEVICE_CLIENT_ID"},
                         {"device_code", deviceCode}
@@ -65,7 +65,7 @@ Public Class Login
                 content = New FormUrlEncodedContent(data)
                 response = Await (New HttpClient()).PostAsync(endpoint, content).Result.Content.ReadAsStringAsync()
             ElseIf Not String.IsNullOrEmpty(_username) AndAlso Not String.IsNullOrEmpty(_password) Then
-                endpoint = "https://www.seedr.cc/oauth_test/token.php"
+                endpoint = SeedrUrl() & "/oauth_test/token.php"
                 data = New Dictionary(Of String, String) From {
                         {"grant_type", "password"},
                         {"client_id", "YOUR_PASSWORD_CLIENT_ID"},

@@ -97,6 +97,16 @@ Public Class SaveSettings
             If savedback.ContainsKey(False) Then MsgBox(savedback.Item(False))
         End Set
     End Property
+    Public Property GetSet_SeedrUrl As (Boolean, String)
+        Get
+            Dim GetSeedrUrl = _Registry.GetFromRegistry(_DefaultRegPath, "SeedrUrl", RegistryHive.LocalMachine)
+            Return (GetSeedrUrl.Keys.First, GetSeedrUrl.Values.First)
+        End Get
+        Set(value As (Boolean, String))
+            Dim savedback = _Registry.SaveToRegistry(_DefaultRegPath, "SeedrUrl", value.Item2, RegistryHive.LocalMachine)
+            If savedback.ContainsKey(False) Then MsgBox(savedback.Item(False))
+        End Set
+    End Property
     Public Property GetSet_netmaskend As (Boolean, String)
         Get
             Dim GetAllianceIP = _Registry.GetFromRegistry(_DefaultRegPath, "netmaskend", RegistryHive.LocalMachine)

@@ -36,7 +36,7 @@ Public Class Seedr
     ''' All resource calls go to this one endpoint, and the "func" query parameter selects the
     ''' operation.
     ''' </summary>
-    Private Const BaseUrl As String = "https://www.seedr.cc/oauth_test/resource.php"
+    Private ReadOnly BaseUrl As String = SeedrUrl() & "/oauth_test/resource.php"
 
     Public Sub New(token As String, Optional callbackFunc As Action(Of String) = Nothing)
         ' The token is Base64 of UTF-8 JSON holding AccessToken, RefreshToken and DeviceCode,
@@ -308,7 +308,7 @@ Public Class Seedr
     ''' </summary>
     Private Async Function RefreshTokenAsync() As Task(Of ResponseResult)
         Try
-            Dim url = "https://www.seedr.cc/oauth_test/token.php"
+            Dim url = SeedrUrl() & "/oauth_test/token.php"
             Dim data = New Dictionary(Of String, String) From {
                 {"grant_type", "refresh_token"},
                 {"refresh_token", _refreshToken},
@@ -318,9 +318,10 @@ Public Class Seedr
             Dim response As ResponseResult = Await RequestAsync(HttpMethod.Post, url, data)
 
             If response.Status Then
-                ' A body that does not parse as a TokenResponse throws, and the Catch turns
-                ' that into a failed result.
-                Dim tokenResponse = JsonConvert.DeserializeObject(Of TokenResponse)(response.Output)
+                ' token.php answers access_token and refresh_token. A body that does not parse
+                ' as JSON throws, and the Catch turns that into a failed result.
+                Dim refreshed = Newtonsoft.Json.Linq.JObject.Parse(response.Output)
+                Dim tokenResponse As New TokenResponse With {.AccessToken = refreshed("access_token")?.ToString(), .RefreshToken = refreshed("refresh_token")?.ToString()}
                 _accessToken = tokenResponse.AccessToken
                 If _callbackFunc IsNot Nothing Then
                     ' The callback receives the new token in the constructor's format, so it

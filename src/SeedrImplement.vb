@@ -35,9 +35,9 @@ Public Class SeedrImplement
             Dim Nd_AccLogin As New Login(username, password)
 
             Dim token = Await Nd_AccLogin.AuthorizeAsync(Nothing)
-            If token IsNot Nothing Then
-                ' The value AuthorizeAsync returns only signals success; the token itself is read
-                ' from the Login instance.
+            If Nd_AccLogin.Token IsNot Nothing Then
+                ' AuthorizeAsync answers for a wrong password too; only a token on the Login
+                ' instance means success.
                 Dim accesstoken = Nd_AccLogin.Token
                 Return (True, "AccessToken_From_EmailPass: Login successful, access token obtained.", accesstoken)
             Else
@@ -74,8 +74,9 @@ Public Class SeedrImplement
                 Dim DeviceCode As String = readResponse("device_code").ToString()
                 Dim usercode As String = readResponse("user_code").ToString()
 
-                ' Open the verification URL in the browser
-                Process.Start(readResponse("verification_url").ToString())
+                ' Open the verification URL in the browser. Mono's shell execute does not hand a URL
+                ' on to xdg-open, so on Unix xdg-open is started by name.
+                If Environment.OSVersion.Platform = PlatformID.Unix Then Process.Start("xdg-open", readResponse("verification_url").ToString()) Else Process.Start(readResponse("verification_url").ToString())
 
                 ' Copy the user code to the clipboard and show instructions
                 Dim CopyCode As New Aio_CmnFunc
@@ -133,7 +134,7 @@ Public Class SeedrImplement
                 ' The token is taken from CallAuth, and the response text is parsed separately for
                 ' its expiry.
                 Dim response = Await CallAuth.AuthorizeAsync(deviceCode)
-                If response IsNot Nothing Then
+                If CallAuth.Token IsNot Nothing Then
                     Dim accesstoken = CallAuth.Token
                     ' Parse the JSON response
                     Dim jsonResponse = Newtonsoft.Json.Linq.JObject.Parse(response)
