@@ -49,16 +49,24 @@ End Class
 Public Class Aio_Alliance_Usages
     Private onln As New Aio_GetPost
     ''' <summary>
+    ''' Fetches url and leaves the page's text, or the reason it failed, in html.
+    ''' </summary>
+    Private Function Grab(url As String, ByRef html As String) As Boolean
+        Dim page = onln.GrabSource(url, False, False, "", Nothing, False, 15000, Nothing, "8sdt52dr4suh24s")
+        html = If(page.ContainsKey(True), page(True), page(False))
+        Return page.ContainsKey(True)
+    End Function
+    ''' <summary>
     ''' Returns a one-entry dictionary: True with a success message, or False with the reason.
     ''' Results come back through the ByRef arguments. User_Invoice_Link must be a non-null list;
     ''' links are appended to it, never cleared.
     ''' </summary>
     Public Function UserInfo(ByRef User_Name As String, ByRef User_Address As String, ByRef User_ID As String, ByRef User_package As String, ByRef User_expiry As String,
                              ByRef User_servicestatus As String, ByRef User_Invoice_Link As List(Of String), ByRef bmp As Image) As Dictionary(Of Boolean, String)
-        Dim url As String = "http://10.254.254.90/0/up/"
+        Dim url As String = $"http://{If(New SaveSettings().GetSet_AllianceIP.Item1, New SaveSettings().GetSet_AllianceIP.Item2, "10.254.254.90")}/0/up/"
         Dim rsltDict As New Dictionary(Of Boolean, String)
         Dim html As String = String.Empty
-        If onln.GrabSource(url, False, False, "", Nothing, False, 15000, Nothing, "8sdt52dr4suh24s").ContainsKey(True) Then
+        If Grab(url, html) Then
             ' The login-button check runs before the expiry check, so the not-logged-in message
             ' takes precedence.
             If Regex.IsMatch(html, "<div><button type=""submit"" name=""login"" value=""Login"" class=""btnlink1"">Login </button></div>", RegexOptions.IgnoreCase Or RegexOptions.Multiline Or RegexOptions.Singleline) Then
@@ -72,7 +80,7 @@ Public Class Aio_Alliance_Usages
                 rsltDict.Add(False, $"Your internet subscription has expired on {ExipryDate} and terminated on {TerminateDt}. ")
                 Return rsltDict
             Else
-                If onln.GrabSource(url, False, False, "", Nothing, False, 15000, Nothing, "8sdt52dr4suh24s").ContainsKey(True) Then
+                If Grab(url, html) Then
                     If Regex.IsMatch(html, "<div><button type=""submit"" name=""login"" value=""Login"" class=""btnlink1"">Login </button></div>", RegexOptions.IgnoreCase Or RegexOptions.Multiline Or RegexOptions.Singleline) Then
                         rsltDict.Add(False, $"User is not Loggedin or Package Expired")
                         Return rsltDict
@@ -91,14 +99,14 @@ Public Class Aio_Alliance_Usages
                     Return rsltDict
                 End If
                 ' Failing this fetch does not fail the call; bmp keeps its incoming value.
-                If onln.GrabSource(String.Concat(url, "grph"), False, False, "", Nothing, False, 15000, Nothing, "8sdt52dr4suh24s").ContainsKey(True) Then
+                If Grab(String.Concat(url, "grph"), html) Then
                     Dim GraphLink As String = String.Concat(url, Regex.Match(html, "Daily graph:<br>.*?img src=""(.*?)""><br>", RegexOptions.IgnoreCase Or RegexOptions.Multiline Or RegexOptions.Singleline).Groups(1).Value)
                     Dim bmpDict As Dictionary(Of Boolean, Image) = onln.GetImage(GraphLink.ToString, False, "")
                     ' If the dictionary holds neither key, the indexer throws
                     ' KeyNotFoundException.
                     bmp = If(bmpDict.ContainsKey(True), bmpDict(True), bmpDict(False))
                 End If
-                If onln.GrabSource(String.Concat(url, "linv"), False, False, "", Nothing, False, 15000, Nothing, "8sdt52dr4suh24s").ContainsKey(True) Then
+                If Grab(String.Concat(url, "linv"), html) Then
                     Dim linv_page As String = String.Concat(url, Regex.Match(html, "Daily graph:<br>.*?img src=""(.*?)""><br>", RegexOptions.IgnoreCase Or RegexOptions.Multiline Or RegexOptions.Singleline).Groups(1).Value)
 
                     ' Group 1 is the href in each row's third cell, prefixed with url; for
