@@ -70,7 +70,9 @@ Public Class RegistryTests
         Assert.Equal(3600.5, again.Expiry)
         Assert.True(again.MySeedr_Acnt_Remember)
         Assert.Equal("ann-pass-1", again.MySeedr_Password)
-        Dim stored = New Aio_Registry().GetFromRegistry("SOFTWARE\AioFunc\AioFunc\Seedr", "MySeedr_Password", RegistryHive.LocalMachine)
+        ' The path is the one the program names: SOFTWARE\company\assembly\Seedr of the running program.
+        Dim program As New ApplicationServices.AssemblyInfo(Reflection.Assembly.GetEntryAssembly())
+        Dim stored = New Aio_Registry().GetFromRegistry($"SOFTWARE\{program.CompanyName}\{program.AssemblyName}\Seedr", "MySeedr_Password", RegistryHive.LocalMachine)
         Assert.True(stored.ContainsKey(True))
         Assert.DoesNotContain("ann-pass-1", stored(True))
     End Sub

@@ -54,6 +54,9 @@ Friend NotInheritable Class DialogCloser
 End Class
 
 Friend Module TestSupport
+    ''' <summary>The test output folder, where the stand-in's data files are copied.</summary>
+    Public ReadOnly OutputFolder As String = Path.GetDirectoryName(GetType(DialogCloser).Assembly.Location)
+
     Public Function FreePort() As Integer
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
         probe.Start()
@@ -100,6 +103,8 @@ Friend Module TestSupport
         ui.SetApartmentState(ApartmentState.STA)
         ui.Start()
         shown.Wait()
+        ' Mono aborts a thread still in its loop at exit, and that abort can crash it.
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() owner.Invoke(New Action(AddressOf Application.ExitThread))
         Return owner
     End Function
 
