@@ -18,7 +18,8 @@ Friend NotInheritable Class DialogCloser
 
     Public Sub New(ParamArray answers As String())
         _answers = New Queue(Of String)(answers)
-        UiOwner.Focus()
+        ' The UI thread must exist before any dialog makes a control on another thread.
+        Dim started As Boolean = UiOwner.IsHandleCreated
         _watcher = New Thread(AddressOf Watch) With {.IsBackground = True}
         _watcher.Start()
     End Sub
