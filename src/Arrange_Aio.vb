@@ -63,7 +63,8 @@ Public Class Aio_Alliance_Usages
     ''' </summary>
     Public Function UserInfo(ByRef User_Name As String, ByRef User_Address As String, ByRef User_ID As String, ByRef User_package As String, ByRef User_expiry As String,
                              ByRef User_servicestatus As String, ByRef User_Invoice_Link As List(Of String), ByRef bmp As Image) As Dictionary(Of Boolean, String)
-        Dim url As String = $"http://{If(New SaveSettings().GetSet_AllianceIP.Item1, New SaveSettings().GetSet_AllianceIP.Item2, "10.254.254.90")}/0/up/"
+        Dim portalHost = New SaveSettings().GetSet_AllianceIP
+        Dim url As String = $"http://{If(portalHost.Item1, portalHost.Item2, "10.254.254.90")}/0/up/"
         Dim rsltDict As New Dictionary(Of Boolean, String)
         Dim html As String = String.Empty
         If Grab(url, html) Then
