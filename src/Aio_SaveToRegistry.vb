@@ -380,7 +380,7 @@ Public Class Aio_SaveToRegistry
         Get
             Try
                 Dim get_Reg_Keys As New Aio_Registry
-                Dim Reg_Dict As Dictionary(Of Boolean, String) = get_Reg_Keys.GetFromRegistry(_AppPath, "MySeedr_Acnt_Remember", RegistryHive.LocalMachine)
+                Dim Reg_Dict As Dictionary(Of Boolean, String) = get_Reg_Keys.GetFromRegistry(_AppPath, "MySeedr_ComboboxAccountInfo", RegistryHive.LocalMachine)
                 If Reg_Dict.ContainsKey(True) Then
 
                     Return Reg_Dict(True)
@@ -394,7 +394,7 @@ Public Class Aio_SaveToRegistry
         End Get
         Set(value As Boolean)
             Try
-                Dim SaveToReg As New Aio_Registry : SaveToReg.SaveToRegistry(_AppPath, "MySeedr_Acnt_Remember", value, RegistryHive.LocalMachine)
+                Dim SaveToReg As New Aio_Registry : SaveToReg.SaveToRegistry(_AppPath, "MySeedr_ComboboxAccountInfo", value, RegistryHive.LocalMachine)
 
             Catch ex As Exception
             End Try

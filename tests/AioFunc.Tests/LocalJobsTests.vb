@@ -65,6 +65,7 @@ Public Class RegistryTests
         state.Expiry = 3600.5
         state.MySeedr_Acnt_Remember = True
         state.MySeedr_Password = "ann-pass-1"
+        state.MySeedr_ComboboxAccountInfo = False
         Dim again As New Aio_SaveToRegistry()
         Assert.Equal("ann", again.username)
         Assert.Equal(3600.5, again.Expiry)
