@@ -99,8 +99,7 @@ Public Class SaveSettings
     End Property
     Public Property GetSet_SeedrUrl As (Boolean, String)
         Get
-            Dim GetSeedrUrl = _Registry.GetFromRegistry(_DefaultRegPath, "SeedrUrl", RegistryHive.LocalMachine)
-            Return (GetSeedrUrl.Keys.First, GetSeedrUrl.Values.First)
+            Return GetSet_Config("SeedrUrl")
         End Get
         Set(value As (Boolean, String))
             Dim savedback = _Registry.SaveToRegistry(_DefaultRegPath, "SeedrUrl", value.Item2, RegistryHive.LocalMachine)
