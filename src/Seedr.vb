@@ -318,15 +318,15 @@ Public Class Seedr
             Dim response As ResponseResult = Await RequestAsync(HttpMethod.Post, url, data)
 
             If response.Status Then
-                ' token.php answers access_token and refresh_token. A body that does not parse
-                ' as JSON throws, and the Catch turns that into a failed result.
+                ' token.php answers access_token, and may answer refresh_token. A body that does
+                ' not parse as JSON throws, and the Catch turns that into a failed result.
                 Dim refreshed = Newtonsoft.Json.Linq.JObject.Parse(response.Output)
-                Dim tokenResponse As New TokenResponse With {.AccessToken = refreshed("access_token")?.ToString(), .RefreshToken = refreshed("refresh_token")?.ToString()}
+                Dim tokenResponse As New TokenResponse With {.AccessToken = refreshed("access_token")?.ToString(), .RefreshToken = If(refreshed("refresh_token")?.ToString(), _refreshToken), .DeviceCode = _deviceCode}
                 _accessToken = tokenResponse.AccessToken
                 If _callbackFunc IsNot Nothing Then
                     ' The callback receives the new token in the constructor's format, so it
-                    ' can be passed to a later New. Fields missing from the refresh response
-                    ' are encoded as null.
+                    ' can be passed to a later New. A refresh response without a refresh token
+                    ' keeps the current one, and the device code is carried over.
                     _callbackFunc(CreateToken(tokenResponse))
                 End If
                 Return New ResponseResult(True, Nothing, response.Output)

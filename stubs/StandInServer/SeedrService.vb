@@ -116,7 +116,10 @@ Public Class SeedrService
             Case "refresh_token"
                 Dim refreshToken As String = form("refresh_token")
                 If refreshToken Is Nothing OrElse Not _refreshTokens.ContainsKey(refreshToken) Then Return Failure(400, "invalid_grant", "Unknown refresh token")
-                Return Reply.Json(200, IssueTokens(_refreshTokens(refreshToken), refreshToken))
+                ' The refresh token stays valid, so the reply names only the new access token.
+                Dim refreshed As JObject = IssueTokens(_refreshTokens(refreshToken), refreshToken)
+                refreshed.Remove("refresh_token")
+                Return Reply.Json(200, refreshed)
         End Select
         Return Failure(400, "unsupported_grant_type", "grant_type must be password or refresh_token")
     End Function

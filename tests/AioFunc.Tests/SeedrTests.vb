@@ -154,6 +154,8 @@ Public Class SeedrTests
             Assert.Contains("expired_token", (Await seedr.TestTokenAsync()).ErrorMsg)
             Assert.True((Await seedr.GetSettingsAsync()).Status)
             Assert.True((Await New Seedr(given.Single()).TestTokenAsync()).Status)
+            Thread.Sleep(2500)
+            Assert.True((Await New Seedr(given.Single()).GetSettingsAsync()).Status)
             Dim expired As String = JObject.Parse(Encoding.UTF8.GetString(Convert.FromBase64String(token))).Value(Of String)("AccessToken")
             Dim notRefreshed = Await New Seedr(TokenFor(expired, "not-issued")).GetSettingsAsync()
             Assert.Contains("invalid_grant", notRefreshed.ErrorMsg)
