@@ -120,8 +120,8 @@ Public Class SeedrImplement
     End Function
 
     ''' <summary>
-    ''' Register_User_Device runs first, so the browser and dialog appear again, but only the
-    ''' deviceCode argument is used to authorize.
+    ''' Register_User_Device runs first, so the browser and dialog show a new user code, and the
+    ''' device code registered with it is used to authorize, not the deviceCode argument.
     ''' </summary>
     Public Async Function AccessToken_From_Usercode(deviceCode As String) As Task(Of (Success As Boolean, Message As String, accToken As String))
         Try
@@ -133,7 +133,7 @@ Public Class SeedrImplement
 
                 ' The token is taken from CallAuth, and the response text is parsed separately for
                 ' its expiry.
-                Dim response = Await CallAuth.AuthorizeAsync(deviceCode)
+                Dim response = Await CallAuth.AuthorizeAsync(result.DeviceCodeToAuthorize)
                 If CallAuth.Token IsNot Nothing Then
                     Dim accesstoken = CallAuth.Token
                     ' Parse the JSON response
@@ -141,7 +141,7 @@ Public Class SeedrImplement
                     ' Calculate expiration time
                     Dim expiresIn = CDbl(jsonResponse("expires_in"))
                     Dim expirationTime = DateTime.Now.AddSeconds(expiresIn)
-                    Get_AccountInfo(accesstoken)
+                    Await Get_AccountInfo(accesstoken)
                     Return (True, "A Valid AccessToken Is Grabbed.", accesstoken)
                 Else
                     Return (False, "Failed to authorize with device code: " & response, Nothing)

@@ -54,9 +54,9 @@ Public Class SeedrTests
             Dim pending = OnMessageLoop(Function() New SeedrImplement().AccessToken_From_Usercode(device.DeviceCodeToAuthorize))
             Assert.False(pending.Success)
             Assert.Contains("authorization_pending", pending.Message)
-            Dim approval = Await New HttpClient().PostAsync(_server.BaseUrl & "/devices", New FormUrlEncodedContent(New Dictionary(Of String, String) From {
-                {"user_code", userCode}, {"email", "ann@example.com"}, {"password", "ann-pass-1"}}))
-            Assert.True(approval.IsSuccessStatusCode)
+            ' As the dialog asks, the user approves the new user code it shows before pressing YES.
+            closer.BeforeClose = Sub() Call New Net.WebClient().UploadValues(_server.BaseUrl & "/devices", New Specialized.NameValueCollection From {
+                {"user_code", Clipboard.GetText()}, {"email", "ann@example.com"}, {"password", "ann-pass-1"}})
             Dim approved = OnMessageLoop(Function() New SeedrImplement().AccessToken_From_Usercode(device.DeviceCodeToAuthorize))
             Assert.True(approved.Success)
             Assert.True((Await New Seedr(approved.accToken).TestTokenAsync()).Status)

@@ -15,6 +15,8 @@ Friend NotInheritable Class DialogCloser
     Private ReadOnly _watcher As Thread
     Public ReadOnly Seen As New List(Of String)
     Public ReadOnly ShownOnThreads As New List(Of Integer)
+    ''' <summary>Runs on the dialog's thread just before each dialog is closed.</summary>
+    Public BeforeClose As Action
 
     Public Sub New(ParamArray answers As String())
         _answers = New Queue(Of String)(answers)
@@ -39,6 +41,7 @@ Friend NotInheritable Class DialogCloser
                             End SyncLock
                             Dim input As TextBox = dialog.Controls.OfType(Of TextBox)().FirstOrDefault()
                             If input IsNot Nothing Then input.Text = If(_answers.Count > 0, _answers.Dequeue(), "")
+                            BeforeClose?.Invoke()
                             dialog.DialogResult = DialogResult.OK
                             dialog.Close()
                         End Sub))
