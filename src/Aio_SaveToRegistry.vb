@@ -123,7 +123,7 @@ Public Class Aio_SaveToRegistry
                 Dim Reg_Dict As Dictionary(Of Boolean, String) = get_Reg_Keys.GetFromRegistry(_AppPath, "AccessToken", RegistryHive.LocalMachine)
                 If Reg_Dict.ContainsKey(True) Then
 
-                    Return Reg_Dict(True)
+                    Return UnprotectValue(Reg_Dict(True))
                 Else
                     Return Nothing
                 End If
@@ -134,7 +134,7 @@ Public Class Aio_SaveToRegistry
         End Get
         Set(value As String)
             Try
-                Dim SaveToReg As New Aio_Registry : SaveToReg.SaveToRegistry(_AppPath, "AccessToken", value, RegistryHive.LocalMachine)
+                Dim SaveToReg As New Aio_Registry : SaveToReg.SaveToRegistry(_AppPath, "AccessToken", ProtectValue(value), RegistryHive.LocalMachine)
 
             Catch ex As Exception
             End Try
@@ -295,8 +295,8 @@ Public Class Aio_SaveToRegistry
         End Set
     End Property
     ''' <summary>
-    ''' This is the only value saved encrypted. The setter encrypts and the getter decrypts, so
-    ''' write it only through this property.
+    ''' This and AccessToken are the only values saved encrypted. The setter encrypts and the
+    ''' getter decrypts, so write it only through this property.
     ''' </summary>
     Public Property MySeedr_Password As String
         Get

@@ -66,16 +66,19 @@ Public Class RegistryTests
         state.MySeedr_Acnt_Remember = True
         state.MySeedr_Password = "ann-pass-1"
         state.MySeedr_ComboboxAccountInfo = False
+        state.AccessToken = "ann-token-1"
         Dim again As New Aio_SaveToRegistry()
         Assert.Equal("ann", again.username)
         Assert.Equal(3600.5, again.Expiry)
         Assert.True(again.MySeedr_Acnt_Remember)
         Assert.Equal("ann-pass-1", again.MySeedr_Password)
+        Assert.Equal("ann-token-1", again.AccessToken)
         ' The path is the one the program names: SOFTWARE\company\assembly\Seedr of the running program.
         Dim program As New ApplicationServices.AssemblyInfo(Reflection.Assembly.GetEntryAssembly())
         Dim stored = New Aio_Registry().GetFromRegistry($"SOFTWARE\{program.CompanyName}\{program.AssemblyName}\Seedr", "MySeedr_Password", RegistryHive.LocalMachine)
         Assert.True(stored.ContainsKey(True))
         Assert.DoesNotContain("ann-pass-1", stored(True))
+        Assert.DoesNotContain("ann-token-1", New Aio_Registry().GetFromRegistry($"SOFTWARE\{program.CompanyName}\{program.AssemblyName}\Seedr", "AccessToken", RegistryHive.LocalMachine)(True))
     End Sub
 
     <Fact>
