@@ -69,7 +69,7 @@ Public Class Aio_Encryption
         aes.Key = keyArr
         aes.Mode = CipherMode.ECB
         Dim encryptor As ICryptoTransform = aes.CreateEncryptor
-        Dim byteText() As Byte = Encoding.ASCII.GetBytes(text)
+        Dim byteText() As Byte = Encoding.UTF8.GetBytes(text)
         encrypted = Convert.ToBase64String(encryptor.TransformFinalBlock(byteText, 0, byteText.Length))
 
         Return New Dictionary(Of Boolean, String) From {
@@ -90,7 +90,7 @@ Public Class Aio_Encryption
         aes.Mode = CipherMode.ECB
         Dim decryptor As ICryptoTransform = aes.CreateDecryptor()
         Dim byteText() As Byte = Convert.FromBase64String(text)
-        decrypted = Encoding.ASCII.GetString(decryptor.TransformFinalBlock(byteText, 0, byteText.Length))
+        decrypted = Encoding.UTF8.GetString(decryptor.TransformFinalBlock(byteText, 0, byteText.Length))
 
         Return New Dictionary(Of Boolean, String) From {
             {True, decrypted}

@@ -7,9 +7,9 @@ Public Class EncryptionTests
         Dim sealed = crypto.Encrypt("Seedr password: p@ss")
         Assert.NotEqual("Seedr password: p@ss", sealed(True))
         Assert.Equal("Seedr password: p@ss", crypto.Decrypt(sealed(True))(True))
-        Dim sealedAgain = crypto._Encrypt("token 42")
-        Assert.NotEqual("token 42", sealedAgain(True))
-        Assert.Equal("token 42", crypto._Decrypt(sealedAgain(True))(True))
+        Dim sealedAgain = crypto._Encrypt("token 42 – café")
+        Assert.NotEqual("token 42 – café", sealedAgain(True))
+        Assert.Equal("token 42 – café", crypto._Decrypt(sealedAgain(True))(True))
     End Sub
 
     <Fact>
