@@ -50,6 +50,6 @@ Friend Class Aio_Validation
         End If
     End Function
     Public Shared Function IsAccessTokenValid(accessToken As String) As Boolean
-        Return Regex.IsMatch(accessToken, "^([a-zA-Z0-9]+){0,40}$", RegexOptions.IgnoreCase)
+        Return Regex.IsMatch(accessToken, "^[a-zA-Z0-9]{0,40}$", RegexOptions.IgnoreCase)
     End Function
 End Class

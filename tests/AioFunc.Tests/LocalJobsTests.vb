@@ -54,6 +54,8 @@ Public Class ValidationTests
         Assert.False(check.IsValidJson("{""a"": }"))
         Assert.True(check.IsStringEmptyorWhitespace("  "))
         Assert.False(check.IsStringEmptyorWhitespace("x"))
+        Assert.True(Aio_Validation.IsAccessTokenValid(New String("a"c, 40)))
+        Assert.False(Aio_Validation.IsAccessTokenValid(New String("a"c, 41)))
     End Sub
 End Class
 
