@@ -36,7 +36,7 @@ Public Class ErrorLogger
         Dim errorMessage As String = String.Empty
 
         ' Branches are tested in order and the first match wins.
-        If TypeOf errorInfo Is Exception Then
+        If TypeOf errorInfo Is Exception AndAlso Not (TypeOf errorInfo Is WebException OrElse TypeOf errorInfo Is JavaScriptException OrElse TypeOf errorInfo Is JsonException) Then
             Dim exc As Exception = DirectCast(errorInfo, Exception)
             errorMessage = $"{exc.Message}{Environment.NewLine}Stack Trace: {exc.StackTrace}"
         ElseIf TypeOf errorInfo Is String Then

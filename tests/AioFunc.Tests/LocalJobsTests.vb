@@ -34,8 +34,7 @@ Public Class ErrorLoggerTests
         Assert.Contains("Function: LoggedAfter", exceptionEntry)
         Assert.Contains("Error: disk is full" & Environment.NewLine & "Stack Trace:", exceptionEntry)
         Assert.Contains("Error: plain words", LoggedAfter("plain words"))
-        ' An Exception branch comes first, so a JsonException is logged as any exception is.
-        Assert.Contains("Error: Exception of type 'AioFunc.JsonException' was thrown." & Environment.NewLine & "Stack Trace:", LoggedAfter(New AioFunc.JsonException With {.Path = "account.space_max"}))
+        Assert.Contains("Error: Exception of type 'AioFunc.JsonException' was thrown." & Environment.NewLine & "Path: account.space_max", LoggedAfter(New AioFunc.JsonException With {.Path = "account.space_max"}))
     End Sub
 End Class
 
