@@ -60,11 +60,12 @@ Public Class HtmlDataGridView
     ''' </summary>
     Private Function HtmlToRtf(html As String) As String
         ' Simple conversion of bold tags to RTF
-        Dim rtfText As String = "{\rtf1\ansi " & html.Replace("<b>", "\b ").Replace("</b>", "\b0 ") & "}"
+        Dim rtfText As String = "{\rtf1\ansi " & html.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}").Replace("<b>", "\b ").Replace("</b>", "\b0 ") & "}"
         Return rtfText
     End Function
 
     Protected Overrides Sub OnCellBeginEdit(e As DataGridViewCellCancelEventArgs)
+        MyBase.OnCellBeginEdit(e)
         ' Allow editing of HTML cell values
         Dim cellValue As String = Me.Rows(e.RowIndex).Cells(e.ColumnIndex).Value?.ToString()
 

@@ -34,13 +34,15 @@ Public Class HtmlDataGridViewTests
                 Using form As Form = Shown(New DataGridView(), "<b>Bold</b> name")
                     raw = InkWidth(CType(form.Controls(0), DataGridView))
                 End Using
-                Dim grid As New HtmlDataGridView()
+                Dim grid As New HtmlDataGridView(), editsBegun As Integer = 0
+                AddHandler grid.CellBeginEdit, Sub(sender, e) editsBegun += 1
                 Using form As Form = Shown(grid, "<b>Bold</b> name")
                     Assert.InRange(InkWidth(grid), 1, raw - 1)
                     grid.CurrentCell = grid.Rows(0).Cells(0)
                     Assert.False(grid.BeginEdit(False))
                     grid.CurrentCell = grid.Rows(1).Cells(0)
                     Assert.True(grid.BeginEdit(False))
+                    Assert.Equal(2, editsBegun)
                 End Using
                 Return Task.FromResult(True)
             End Function)
