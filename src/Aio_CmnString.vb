@@ -64,6 +64,6 @@ Public Class Aio_CmnString
         _NoJson = "This is not JSon data. Please check it or contact Developer"
         _SeedrRefLink = "https://rebrand.ly/TorSeedrRef"
         ' Pipe-separated alternation meant for regex use; entries such as \* \+ \? \. are escaped.
-        _masalaseenTitleClean = "â€|First On Net|Today Exclusive|-|–|~|!|@|#|$|%|^|&|\*|(|)|_|\+|=|;|:|'|{|}|[|]|\?|/|>|<|,|\.|`"
+        _masalaseenTitleClean = "â€|First On Net|Today Exclusive|-|–|~|!|@|#|\$|%|\^|&|\*|\(|\)|_|\+|=|;|:|'|\{|\}|\[|\]|\?|/|>|<|,|\.|`"
     End Sub
 End Class
