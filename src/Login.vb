@@ -63,7 +63,7 @@ Public Class Login
                         {"device_code", deviceCode}
                         }
                 content = New FormUrlEncodedContent(data)
-                response = Await (New HttpClient()).PostAsync(endpoint, content).Result.Content.ReadAsStringAsync()
+                response = Await (Await (New HttpClient()).PostAsync(endpoint, content)).Content.ReadAsStringAsync()
             ElseIf Not String.IsNullOrEmpty(_username) AndAlso Not String.IsNullOrEmpty(_password) Then
                 endpoint = SeedrUrl() & "/oauth_test/token.php"
                 data = New Dictionary(Of String, String) From {
@@ -74,7 +74,7 @@ Public Class Login
                         {"password", _password}
                         }
                 content = New FormUrlEncodedContent(data)
-                response = Await (New HttpClient()).PostAsync(endpoint, content).Result.Content.ReadAsStringAsync()
+                response = Await (Await (New HttpClient()).PostAsync(endpoint, content)).Content.ReadAsStringAsync()
             Else
                 ' This is caught below, so the caller receives Nothing like any other failure.
                 Throw New Exception("No device code or email/password provided")
