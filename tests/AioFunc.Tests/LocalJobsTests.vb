@@ -76,10 +76,11 @@ Public Class RegistryTests
         Assert.Equal("ann-token-1", again.AccessToken)
         ' The path is the one the program names: SOFTWARE\company\assembly\Seedr of the running program.
         Dim program As New ApplicationServices.AssemblyInfo(Reflection.Assembly.GetEntryAssembly())
-        Dim stored = New Aio_Registry().GetFromRegistry($"SOFTWARE\{program.CompanyName}\{program.AssemblyName}\Seedr", "MySeedr_Password", RegistryHive.LocalMachine)
+        Dim seedrPath As String = $"SOFTWARE\{program.CompanyName}\{program.AssemblyName}\Seedr"
+        Dim stored = New Aio_Registry().GetFromRegistry(seedrPath, "MySeedr_Password", RegistryHive.LocalMachine)
         Assert.True(stored.ContainsKey(True))
         Assert.DoesNotContain("ann-pass-1", stored(True))
-        Assert.DoesNotContain("ann-token-1", New Aio_Registry().GetFromRegistry($"SOFTWARE\{program.CompanyName}\{program.AssemblyName}\Seedr", "AccessToken", RegistryHive.LocalMachine)(True))
+        Assert.DoesNotContain("ann-token-1", New Aio_Registry().GetFromRegistry(seedrPath, "AccessToken", RegistryHive.LocalMachine)(True))
     End Sub
 
     <Fact>
