@@ -76,9 +76,9 @@ Public Class Aio_Alliance_Usages
             ElseIf Regex.IsMatch(html, "<div class=""warning"">Your internet subscription has expired on <b>(.*?)</b> and terminated on <b>(.*?)</b>. </div>", RegexOptions.IgnoreCase Or RegexOptions.Multiline Or RegexOptions.Singleline) Then
                 ' Group 1 is the expiry date and group 2 the termination date; both are copied
                 ' verbatim into the message.
-                Dim ExipryDate As String = Regex.Match(html, "<div class=""warning"">Your internet subscription has expired on <b>(.*?)</b> and terminated on <b>(.*?)</b>. </div>", RegexOptions.IgnoreCase Or RegexOptions.Multiline Or RegexOptions.Singleline).Groups(1).Value
+                Dim ExpiryDate As String = Regex.Match(html, "<div class=""warning"">Your internet subscription has expired on <b>(.*?)</b> and terminated on <b>(.*?)</b>. </div>", RegexOptions.IgnoreCase Or RegexOptions.Multiline Or RegexOptions.Singleline).Groups(1).Value
                 Dim TerminateDt As String = Regex.Match(html, "<div class=""warning"">Your internet subscription has expired on <b>(.*?)</b> and terminated on <b>(.*?)</b>. </div>", RegexOptions.IgnoreCase Or RegexOptions.Multiline Or RegexOptions.Singleline).Groups(2).Value
-                rsltDict.Add(False, $"Your internet subscription has expired on {ExipryDate} and terminated on {TerminateDt}. ")
+                rsltDict.Add(False, $"Your internet subscription has expired on {ExpiryDate} and terminated on {TerminateDt}. ")
                 Return rsltDict
             Else
                 If Grab(url, html) Then
@@ -102,20 +102,18 @@ Public Class Aio_Alliance_Usages
                 ' Failing this fetch does not fail the call; bmp keeps its incoming value.
                 If Grab(String.Concat(url, "grph"), html) Then
                     Dim GraphLink As String = String.Concat(url, Regex.Match(html, "Daily graph:<br>.*?img src=""(.*?)""><br>", RegexOptions.IgnoreCase Or RegexOptions.Multiline Or RegexOptions.Singleline).Groups(1).Value)
-                    Dim bmpDict As Dictionary(Of Boolean, Image) = onln.GetImage(GraphLink.ToString, False, "")
+                    Dim bmpDict As Dictionary(Of Boolean, Image) = onln.GetImage(GraphLink, False, "")
                     ' If the dictionary holds neither key, the indexer throws
                     ' KeyNotFoundException.
                     bmp = If(bmpDict.ContainsKey(True), bmpDict(True), bmpDict(False))
                 End If
                 If Grab(String.Concat(url, "linv"), html) Then
-                    Dim linv_page As String = String.Concat(url, Regex.Match(html, "Daily graph:<br>.*?img src=""(.*?)""><br>", RegexOptions.IgnoreCase Or RegexOptions.Multiline Or RegexOptions.Singleline).Groups(1).Value)
-
                     ' Group 1 is the href in each row's third cell, prefixed with url; for
                     ' example, href "inv1" becomes url & "inv1". Only IgnoreCase is set, so \s+
                     ' can cross line breaks but .*? cannot.
-                    Dim conditionChk As New Regex("<tr>\s+<td><a href=.*?</a></td>\s+<td><a href="".*?"">[0-9]+</a></td>\s+<td align=right><a href=""(.*?)"">.*?</a></td>\s+</tr>", RegexOptions.IgnoreCase)
-                    For Each conditionMatch As Match In conditionChk.Matches(html)
-                        User_Invoice_Link.Add(String.Concat(url, conditionMatch.Groups(1).Value.ToString))
+                    Dim invoiceRowPattern As New Regex("<tr>\s+<td><a href=.*?</a></td>\s+<td><a href="".*?"">[0-9]+</a></td>\s+<td align=right><a href=""(.*?)"">.*?</a></td>\s+</tr>", RegexOptions.IgnoreCase)
+                    For Each invoiceRow As Match In invoiceRowPattern.Matches(html)
+                        User_Invoice_Link.Add(String.Concat(url, invoiceRow.Groups(1).Value))
                     Next
                 End If
                 ' Reported as success even when the graph or invoice fetches fail.
