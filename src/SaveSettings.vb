@@ -16,10 +16,10 @@ Public Class SaveSettings
     ''' </summary>
     Default Public ReadOnly Property GetSet_Config(regkeyname As String) As (Boolean, String)
         Get
-            Dim getstarted = _Registry.GetFromRegistry(_DefaultRegPath, regkeyname, RegistryHive.LocalMachine)
+            Dim GetConfig = _Registry.GetFromRegistry(_DefaultRegPath, regkeyname, RegistryHive.LocalMachine)
             ' The registry helper returns the success flag as the key and the value or message as
             ' the value. First throws if that result has no entries.
-            Return (getstarted.Keys.First, getstarted.Values.First)
+            Return (GetConfig.Keys.First, GetConfig.Values.First)
         End Get
     End Property
     Public Property GetSet_AllianceIP As (Boolean, String)
@@ -77,10 +77,10 @@ Public Class SaveSettings
     End Property
     Public Property GetSet_PingDomainOrIP As (Boolean, String)
         Get
-            Dim isvalueexits = _Registry.GetFromRegistry(_DefaultRegPath, "PingDomainOrIP", RegistryHive.LocalMachine)
+            Dim GetPingTarget = _Registry.GetFromRegistry(_DefaultRegPath, "PingDomainOrIP", RegistryHive.LocalMachine)
             ' Unlike the other getters, a null or empty ping target counts as a failure here, so
             ' callers never get an empty target with a True flag.
-            Return If(Not String.IsNullOrEmpty(isvalueexits.Values.First), (isvalueexits.Keys.First, isvalueexits.Values.First), (False, "Value Is Null Or Empty"))
+            Return If(Not String.IsNullOrEmpty(GetPingTarget.Values.First), (GetPingTarget.Keys.First, GetPingTarget.Values.First), (False, "Value Is Null Or Empty"))
         End Get
         Set(value As (Boolean, String))
             Dim savedback = _Registry.SaveToRegistry(_DefaultRegPath, "PingDomainOrIP", value.Item2, RegistryHive.LocalMachine)
@@ -89,8 +89,8 @@ Public Class SaveSettings
     End Property
     Public Property GetSet_LocalIPMACPath As (Boolean, String)
         Get
-            Dim GetAllianceIP = _Registry.GetFromRegistry(_DefaultRegPath, "LocalIPMACPath", RegistryHive.LocalMachine)
-            Return (GetAllianceIP.Keys.First, GetAllianceIP.Values.First)
+            Dim GetPath = _Registry.GetFromRegistry(_DefaultRegPath, "LocalIPMACPath", RegistryHive.LocalMachine)
+            Return (GetPath.Keys.First, GetPath.Values.First)
         End Get
         Set(value As (Boolean, String))
             Dim savedback = _Registry.SaveToRegistry(_DefaultRegPath, "LocalIPMACPath", value.Item2, RegistryHive.LocalMachine)
@@ -108,8 +108,8 @@ Public Class SaveSettings
     End Property
     Public Property GetSet_netmaskend As (Boolean, String)
         Get
-            Dim GetAllianceIP = _Registry.GetFromRegistry(_DefaultRegPath, "netmaskend", RegistryHive.LocalMachine)
-            Return (GetAllianceIP.Keys.First, GetAllianceIP.Values.First)
+            Dim GetNetmask = _Registry.GetFromRegistry(_DefaultRegPath, "netmaskend", RegistryHive.LocalMachine)
+            Return (GetNetmask.Keys.First, GetNetmask.Values.First)
         End Get
         Set(value As (Boolean, String))
             Dim savedback = _Registry.SaveToRegistry(_DefaultRegPath, "netmaskend", value.Item2, RegistryHive.LocalMachine)
