@@ -32,13 +32,13 @@ Public Class SeedrImplement
             End If
 
             ' Create the login with username and password and authorize it
-            Dim Nd_AccLogin As New Login(username, password)
+            Dim EmailPassLogin As New Login(username, password)
 
-            Dim token = Await Nd_AccLogin.AuthorizeAsync(Nothing)
-            If Nd_AccLogin.Token IsNot Nothing Then
+            Await EmailPassLogin.AuthorizeAsync(Nothing)
+            If EmailPassLogin.Token IsNot Nothing Then
                 ' AuthorizeAsync answers for a wrong password too; only a token on the Login
                 ' instance means success.
-                Dim accesstoken = Nd_AccLogin.Token
+                Dim accesstoken = EmailPassLogin.Token
                 Return (True, "AccessToken_From_EmailPass: Login successful, access token obtained.", accesstoken)
             Else
                 Return (False, "Access token is missing.", Nothing)
@@ -79,8 +79,7 @@ Public Class SeedrImplement
                 If Environment.OSVersion.Platform = PlatformID.Unix Then Process.Start("xdg-open", readResponse("verification_url").ToString()) Else Process.Start(readResponse("verification_url").ToString())
 
                 ' Copy the user code to the clipboard and show instructions
-                Dim CopyCode As New Aio_CmnFunc
-                CopyCode._CopyToClipBoard(usercode, False, False)
+                cmnfunc._CopyToClipBoard(usercode, False, False)
 
                 Dim deviceNotice As String
 
@@ -160,7 +159,6 @@ Public Class SeedrImplement
         Try
             ' An empty or whitespace token ends here without any network request.
             If String.IsNullOrWhiteSpace(accesstoken) Then
-                Dim argEx = New ArgumentException("Access token is required.")
                 Return (False, "Access token is required.")
             End If
 
@@ -178,8 +176,8 @@ Public Class SeedrImplement
                 If account.ContainsKey("username") Then aiosave.username = account("username").ToString()
                 If account.ContainsKey("package_name") Then aiosave.PackageName = account("package_name").ToString()
                 ' Convert.ToInt64 throws on a non-numeric value, which also ends in the catch.
-                If account.ContainsKey("space_max") Then aiosave.SpaceMax = (New Aio_CmnFunc())._ProperSize(Convert.ToInt64(account("space_max")))
-                If account.ContainsKey("space_used") Then aiosave.SpaceUsed = (New Aio_CmnFunc())._ProperSize(Convert.ToInt64(account("space_used")))
+                If account.ContainsKey("space_max") Then aiosave.SpaceMax = cmnfunc._ProperSize(Convert.ToInt64(account("space_max")))
+                If account.ContainsKey("space_used") Then aiosave.SpaceUsed = cmnfunc._ProperSize(Convert.ToInt64(account("space_used")))
 
                 ' The token is stored only after the settings request succeeds, so a token that
                 ' fails that request is never saved.
