@@ -12,11 +12,11 @@ Public Class Aio_Encryption
     Sub New()
         Dim Key() As Byte = New Byte(31) {}
         Dim IV() As Byte = New Byte(15) {}
-        Dim _temp As New RijndaelManaged()
-        _temp.Mode = CipherMode.CBC
+        Dim aes As New RijndaelManaged()
+        aes.Mode = CipherMode.CBC
         enc = New UTF8Encoding()
-        encryptor = _temp.CreateEncryptor(Key, IV)
-        decryptor = _temp.CreateDecryptor(Key, IV)
+        encryptor = aes.CreateEncryptor(Key, IV)
+        decryptor = aes.CreateDecryptor(Key, IV)
     End Sub
 
     Public Function Encrypt(ByVal sPlainText As String) As Dictionary(Of Boolean, String)

@@ -74,8 +74,6 @@ Public Class Aio_MyWiFi
     Public Async Function ListAsync() As Task(Of IEnumerable(Of AccessPoint))
         Try
             Dim accessPoints As List(Of AccessPoint) = Await Task.Run(Function() wifi.GetAccessPoints().OrderByDescending(Function(ap) ap.SignalStrength).ToList())
-            For Each point As AccessPoint In accessPoints
-            Next
             Return accessPoints
         Catch ex As Exception
             Return Enumerable.Empty(Of AccessPoint)()

@@ -29,7 +29,6 @@ Module Extensions
                 result = dict(key)
             End If
         Catch ex As Exception
-            Dim errorMessage As String = "Exception occurred: " & ex.Message
             ' Return the default value in case of exception
             result = defaultValue
         End Try

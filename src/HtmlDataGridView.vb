@@ -18,9 +18,7 @@ Public Class HtmlDataGridView
             Dim cellValue As String = Me.Rows(e.RowIndex).Cells(e.ColumnIndex).Value?.ToString()
 
             If Not String.IsNullOrEmpty(cellValue) AndAlso IsHtml(cellValue) Then
-                Dim htmlValue As String = cellValue
-
-                RenderHtml(e.Graphics, e.CellBounds, htmlValue)
+                RenderHtml(e.Graphics, e.CellBounds, cellValue)
 
                 ' Stops default painting from drawing the raw markup over the rendered bitmap.
                 e.Handled = True
@@ -66,7 +64,6 @@ Public Class HtmlDataGridView
 
     Protected Overrides Sub OnCellBeginEdit(e As DataGridViewCellCancelEventArgs)
         MyBase.OnCellBeginEdit(e)
-        ' Allow editing of HTML cell values
         Dim cellValue As String = Me.Rows(e.RowIndex).Cells(e.ColumnIndex).Value?.ToString()
 
         ' Markup cells are kept read-only, and other cells edit normally.
